@@ -12,7 +12,7 @@ Module Module1
 
     Dim filesizes As Long = 0
     Dim localstore As Object = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location())
-    Dim Logfile As String = localstore & "\backuplogfile-" & VarDate.ToString("yyMMdd") & "-" & VarDate.ToString("HHmmss") & ".txt"
+    Dim Logfile As String = localstore & Path.DirectorySeparatorChar & "backuplogfile-" & VarDate.ToString("yyMMdd") & "-" & VarDate.ToString("HHmmss") & ".txt"
     Dim SourceLocation As String
     Dim DestLocation As String
     Dim objWriter As System.IO.StreamWriter
@@ -143,9 +143,9 @@ Module Module1
                         ' Removing the source prefix gives the path relative to the source root.
                         strFolderName = Replace(Folder, SourceLocation, "")
 
-                        ' Leading backslashes are stripped so Path.Combine does not treat the
+                        ' Leading directory separators are stripped so Path.Combine does not treat the
                         ' relative part as rooted and drop DestLocation.
-                        While Left(strFolderName, 1) = "\"
+                        While Left(strFolderName, 1) = Path.DirectorySeparatorChar
                             strFolderName = Mid(strFolderName, 2)
                         End While
 
