@@ -66,8 +66,8 @@ Module Module1
                     Recursedir(SourceLocation, 1)
                     Recursedir(SourceLocation, 2)
 
-                    ' This tests the total byte size found in pass 1, not the file count.
-                    If finalfilesizesglobal = 0 Then
+                    ' This tests the number of files found in pass 1.
+                    If filecountglobalstatic = 0 Then
                         Logwrite("No file copying needed!")
                     Else
                         Logwrite("Done copying new files!")

@@ -106,6 +106,19 @@ Public Class SyncTests
     End Sub
 
     <Fact>
+    Public Sub EmptyNewFileCountsAsCopied()
+        Dim app = NewAppFolder(), src = Path.Combine(app, "src"), dst = Path.Combine(app, "dst")
+        WriteFile(Path.Combine(src, "empty.txt"), "")
+        Directory.CreateDirectory(dst)
+        WriteSettings(app, src, dst)
+
+        Dim log = RunApp(app)
+
+        Assert.True(File.Exists(Path.Combine(dst, "empty.txt")))
+        Assert.Contains("Done copying new files!", log)
+    End Sub
+
+    <Fact>
     Public Sub SettingsProblemsAreLogged()
         Dim app = NewAppFolder(), src = Path.Combine(app, "src"), dst = Path.Combine(app, "dst")
         Dim missing = Path.Combine(app, "missing")
