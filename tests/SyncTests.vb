@@ -125,17 +125,17 @@ Public Class SyncTests
         WriteFile(Path.Combine(src, "a.txt"), "a")
         Directory.CreateDirectory(dst)
 
-        Assert.Contains("no settings.txt file found!", RunApp(app))
+        Assert.Contains(": no settings.txt file found!", RunApp(app))
 
         WriteSettings(app, src, missing)
-        Assert.Contains("destination location invalid!", RunApp(app))
+        Assert.Contains(": destination location invalid!", RunApp(app))
         Assert.False(Directory.Exists(missing))
 
         WriteSettings(app, missing, dst)
-        Assert.Contains("source location invalid!", RunApp(app))
+        Assert.Contains(": source location invalid!", RunApp(app))
 
         WriteSettings(app, missing, Path.Combine(app, "missing2"))
-        Assert.Contains("both source and destination location invalid!", RunApp(app))
+        Assert.Contains(": both source and destination location invalid!", RunApp(app))
 
         Assert.Empty(Directory.GetFileSystemEntries(dst))
     End Sub
