@@ -32,20 +32,22 @@ Module Module1
 
 
                 objReader = New StreamReader(fullReadPath)
+                Dim QQTmpString As String
 
-                SourceLocation = objReader.ReadLine()
-                DestLocation = objReader.ReadLine()
-                OldFiles = objReader.ReadLine()
+                Try
+                    SourceLocation = objReader.ReadLine()
+                    DestLocation = objReader.ReadLine()
+                    QQTmpString = objReader.ReadLine()
 
-                Dim verboseline As String = objReader.ReadLine()
-                Dim verboseBooleanNote As Boolean = False
-                ' Any fourth line that is missing or does not parse as True or False leaves
-                ' verbose logging off.
-                verboselogging = Boolean.TryParse(verboseline, verboseBooleanNote) AndAlso verboseBooleanNote
+                    Dim verboseline As String = objReader.ReadLine()
+                    Dim verboseBooleanNote As Boolean = False
+                    ' Any fourth line that is missing or does not parse as True or False leaves
+                    ' verbose logging off.
+                    verboselogging = Boolean.TryParse(verboseline, verboseBooleanNote) AndAlso verboseBooleanNote
+                Finally
+                    objReader.Close()
+                End Try
 
-                objReader.Close()
-
-                Dim QQTmpString As String = CStr(OldFiles)
                 Dim MyNumber As Integer = 0
                 If Integer.TryParse(QQTmpString, MyNumber) = False Then
                     Logwrite("3rd line in settings.txt is not an Integer!")
@@ -53,7 +55,7 @@ Module Module1
                     ' Negating the day count makes DateAdd look back in time. For example, a limit
                     ' of 30 becomes -30, so only files written in the last 30 days qualify, and 0
                     ' means every file.
-                    OldFiles = -OldFiles
+                    OldFiles = -MyNumber
                 End If
 
 
