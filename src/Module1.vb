@@ -32,30 +32,30 @@ Module Module1
 
 
                 objReader = New StreamReader(fullReadPath)
-                Dim QQTmpString As String
+                Dim ageLimitLine As String
 
                 Try
                     SourceLocation = objReader.ReadLine()
                     DestLocation = objReader.ReadLine()
-                    QQTmpString = objReader.ReadLine()
+                    ageLimitLine = objReader.ReadLine()
 
                     Dim verboseline As String = objReader.ReadLine()
-                    Dim verboseBooleanNote As Boolean = False
+                    Dim verboseValue As Boolean = False
                     ' Any fourth line that is missing or does not parse as True or False leaves
                     ' verbose logging off.
-                    verboselogging = Boolean.TryParse(verboseline, verboseBooleanNote) AndAlso verboseBooleanNote
+                    verboselogging = Boolean.TryParse(verboseline, verboseValue) AndAlso verboseValue
                 Finally
                     objReader.Close()
                 End Try
 
-                Dim MyNumber As Integer = 0
-                If Integer.TryParse(QQTmpString, MyNumber) = False Then
+                Dim ageLimitDays As Integer = 0
+                If Integer.TryParse(ageLimitLine, ageLimitDays) = False Then
                     Logwrite("3rd line in settings.txt is not an Integer!")
                 Else
                     ' Negating the day count makes DateAdd look back in time. For example, a limit
                     ' of 30 becomes -30, so only files written in the last 30 days qualify, and 0
                     ' means every file.
-                    OldFiles = -MyNumber
+                    OldFiles = -ageLimitDays
                 End If
 
 
@@ -98,8 +98,8 @@ Module Module1
 
         Dim tmpDate As Date
 
-        Dim ProperFilename As String
-        Dim QQAAA As String
+        Dim destFolder As String
+        Dim destFile As String
         Dim progress As Object
 
         Try
@@ -152,25 +152,25 @@ Module Module1
                         End While
 
                         Try
-                            ProperFilename = System.IO.Path.Combine(DestLocation, strFolderName)
+                            destFolder = System.IO.Path.Combine(DestLocation, strFolderName)
                         Catch ex As Exception
                             Logwrite("Exception caught 130 properpathname:")
                             Logwrite(ex.Message & " - " & DestLocation & " - " & strFolderName)
                         End Try
 
                         Try
-                            QQAAA = System.IO.Path.Combine(ProperFilename, Path.GetFileName(tmpFile))
+                            destFile = System.IO.Path.Combine(destFolder, Path.GetFileName(tmpFile))
 
                             If verboselogging = True Then
 
                                 Logwrite(tmpFile & " - " & File.GetLastWriteTime(tmpFile))
-                                Logwrite(QQAAA & " - " & File.GetLastWriteTime(QQAAA))
+                                Logwrite(destFile & " - " & File.GetLastWriteTime(destFile))
 
                             End If
 
                             ' A file qualifies if the destination copy is missing or older than
                             ' the source.
-                            If File.Exists(QQAAA) = False Or File.GetLastWriteTime(tmpFile) > File.GetLastWriteTime(QQAAA) Then
+                            If File.Exists(destFile) = False Or File.GetLastWriteTime(tmpFile) > File.GetLastWriteTime(destFile) Then
 
                                 If mode = 1 Then 'count the number of files and sum of filesizes
 
@@ -179,18 +179,18 @@ Module Module1
                                     filesizes = filesizes + CDbl(info.Length.ToString)
                                 Else
                                     Try
-                                        Logwrite("COPYING FILE " & tmpFile & " TO " & QQAAA)
+                                        Logwrite("COPYING FILE " & tmpFile & " TO " & destFile)
                                         ' Destination folders are created only when a file is
                                         ' copied into them, so empty source folders are not
                                         ' reproduced.
-                                        If Directory.Exists(ProperFilename) = False Then
-                                            Directory.CreateDirectory(ProperFilename)
-                                            Logwrite("create " & ProperFilename)
+                                        If Directory.Exists(destFolder) = False Then
+                                            Directory.CreateDirectory(destFolder)
+                                            Logwrite("create " & destFolder)
                                         End If
 
                                         ' Overwrite must be allowed because an older copy may
                                         ' already exist.
-                                        File.Copy(tmpFile, QQAAA, True)
+                                        File.Copy(tmpFile, destFile, True)
 
                                     Catch z As Exception
                                         Logwrite(z.Message & " - " & "Error copying this file: " & tmpFile.ToString)
@@ -209,7 +209,7 @@ Module Module1
                             End If
                         Catch ex As Exception
                             Logwrite("Exception caught 200 properfilename:")
-                            Logwrite(ex.Message & " - " & ProperFilename & " - " & tmpFile)
+                            Logwrite(ex.Message & " - " & destFolder & " - " & tmpFile)
                         End Try
 
                     End If
