@@ -108,7 +108,7 @@ Module Module1
             ' still lets this folder's files be processed.
             For Each SubFolder In IO.Directory.GetDirectories(Folder)
 
-                Call Recursedir(SubFolder.ToString, mode)
+                Call Recursedir(SubFolder, mode)
             Next
             'mode 2: saves the file
             'mode 1: checks if file is not yet saved AND (if the file is old OR all files are chosen)
@@ -123,7 +123,7 @@ Module Module1
             For Each tmpFile In IO.Directory.GetFiles(Folder)
 
                 If verboselogging = True Then
-                    Logwrite("folder - " & Folder.ToString)
+                    Logwrite("folder - " & Folder)
                     Logwrite("File - " & tmpFile)
                 End If
 
@@ -133,10 +133,10 @@ Module Module1
                     Try 'to detect invalid characters
                         ' tmpDate is declared for the whole call, so if this read fails it keeps
                         ' the previous file's date. For the first file it keeps the Date default.
-                        tmpDate = File.GetLastWriteTime(tmpFile.ToString)
+                        tmpDate = File.GetLastWriteTime(tmpFile)
                     Catch ex As Exception
                         Logwrite("Exception caught 119 tempdate:")
-                        Logwrite(ex.Message & " - " & tmpFile.ToString & " - " & tmpFile.ToString.Length.ToString)
+                        Logwrite(ex.Message & " - " & tmpFile & " - " & tmpFile.Length.ToString)
                     End Try
 
                     If OldFiles = 0 Or (DateAdd(DateInterval.Day, (OldFiles), Now) < tmpDate) Then
@@ -176,7 +176,7 @@ Module Module1
 
                                     filecount = filecount + 1
                                     Dim info = New FileInfo(tmpFile)
-                                    filesizes = filesizes + CDbl(info.Length.ToString)
+                                    filesizes = filesizes + info.Length
                                 Else
                                     Try
                                         Logwrite("COPYING FILE " & tmpFile & " TO " & destFile)
@@ -193,13 +193,13 @@ Module Module1
                                         File.Copy(tmpFile, destFile, True)
 
                                     Catch z As Exception
-                                        Logwrite(z.Message & " - " & "Error copying this file: " & tmpFile.ToString)
+                                        Logwrite(z.Message & " - " & "Error copying this file: " & tmpFile)
                                     End Try
                                     ' The remaining count and size drop even when the copy failed,
                                     ' so they track attempts, not successes.
                                     filecountglobal = filecountglobal - 1
                                     Dim info = New FileInfo(tmpFile)
-                                    finalfilesizes = finalfilesizes - CDbl(info.Length.ToString)
+                                    finalfilesizes = finalfilesizes - info.Length
 
                                     Logwrite("Still to go: " & filecountglobal.ToString & " file(s) - Copied " & tmpFile)
                                     progress = (finalfilesizesglobal - finalfilesizes) / finalfilesizesglobal
