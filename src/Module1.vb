@@ -12,7 +12,7 @@ Module Module1
 
     Dim filesizes As Long = 0
     Dim localstore As Object = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location())
-    Dim Logfile As String = localstore & Path.DirectorySeparatorChar & "backuplogfile-" & VarDate.ToString("yyMMdd") & "-" & VarDate.ToString("HHmmss") & ".txt"
+    Dim Logfile As String = Path.Combine(localstore, "backuplogfile-" & VarDate.ToString("yyMMdd") & "-" & VarDate.ToString("HHmmss") & ".txt")
     Dim SourceLocation As String
     Dim DestLocation As String
     Dim objWriter As System.IO.StreamWriter
